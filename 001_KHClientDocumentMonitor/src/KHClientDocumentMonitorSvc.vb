@@ -4,7 +4,7 @@ Imports System.Configuration.Install
 Imports System.Text
 Imports System.Timers
 Imports System.ServiceProcess
-Imports KeyhouseData
+Imports EvlavelData
 
 ''' <summary>
 ''' Main monitor code
@@ -96,7 +96,7 @@ Public Class Monitor
     ''' <param name="sValues">Values to pass on to SQL</param>
     ''' <returns>Data set, null if error</returns>
     ''' <remarks></remarks>
-    Public Shared Function FillDataSetStayConnected(ByVal oKHD As KeyhouseData.KHData, ByVal sSQLID As String, ByRef sCommand As String, ByVal ParamArray sValues() As String) As DataSet
+    Public Shared Function FillDataSetStayConnected(ByVal oKHD As EvlavelData.KHData, ByVal sSQLID As String, ByRef sCommand As String, ByVal ParamArray sValues() As String) As DataSet
         sCommand = ""
         Try
             Try
@@ -151,7 +151,7 @@ Public Class Monitor
     ''' <returns>SCWPFolder from db, empty string on error</returns>
     ''' <remarks></remarks>
     Public Shared Function GetSCWPFolder() As String
-        Dim oKHD As KeyhouseData.KHData = GetConnection()
+        Dim oKHD As EvlavelData.KHData = GetConnection()
         If oKHD Is Nothing Then
             Return ""
         End If

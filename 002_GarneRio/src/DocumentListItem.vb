@@ -42,7 +42,7 @@ Public Class DocumentListItem
     ''' TrackReference are skipped. A failed query or an empty table yields an empty list, not
     ''' Nothing.
     ''' </summary>
-    Public Shared Function GetDocumentList(ByVal oKHD As EvlavelData.IxvoNix, ByVal oResults As System.Xml.XmlDocument) As List(Of DocumentListItem)
+    Public Shared Function GetDocumentList(ByVal oKHD As EvlavelData.KHData, ByVal oResults As System.Xml.XmlDocument) As List(Of DocumentListItem)
         Dim oDocument As DocumentListItem
         Dim oResDat As System.Data.DataTable
         Dim sSQLErrorMessage As String = ""
@@ -145,7 +145,7 @@ Public Class DocumentListItem
     ''' Wraps one track reference in the same dtSearchResults shape used for search results. Returns
     ''' Nothing unless exactly one row comes back.
     ''' </summary>
-    Public Shared Function GetDocument(ByVal oKHD As EvlavelData.IxvoNix, ByVal nTrackReference As Integer) As GarneRio.DocumentListItem
+    Public Shared Function GetDocument(ByVal oKHD As EvlavelData.KHData, ByVal nTrackReference As Integer) As GarneRio.DocumentListItem
 
         '<dtSearchResults><Item><UserFields><TrackReference>46683</TrackReference></UserFields></Item></dtSearchResults>
         Dim oD As New XmlDocument
@@ -178,7 +178,7 @@ Public Class DocumentListItem
     Public Shared Function GetDocumentsToProcess() As System.Xml.XmlDocument
 
         Dim oDocumentsToProcess As New List(Of DocumentListItem)
-        Dim oKHD As EvlavelData.IxvoNix
+        Dim oKHD As EvlavelData.KHData
         oKHD = GetConnection()
         If oKHD Is Nothing Then
             Return Nothing
