@@ -223,6 +223,12 @@ Public Class ClientDocumentMonitor
         ' The base class writes no start or stop entries of its own; the explicit log calls in the
         ' handlers provide them.
         AutoLog = False
+        CanPauseAndContinue = True
+        CanShutdown = True
+
+        AddHandler System.Windows.Forms.Application.ThreadException, AddressOf Application_ThreadException
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
+        System.Windows.Forms.Application.SetUnhandledExceptionMode(System.Windows.Forms.UnhandledExceptionMode.CatchException)
     End Sub
 
     Private Sub FlagFile(ByVal sFile As String)
@@ -245,10 +251,10 @@ Public Class ClientDocumentMonitor
         End If
 
         Try
-            ' Only the name after the last backslash is used. A path with no backslash leaves it
-            ' empty, and the file is skipped.
-            If sFile.LastIndexOf("\") > -1 Then
-                sFileOnly = sFile.Substring(sFile.LastIndexOf("\") + 1)
+            ' Only the name after the last path separator is used. A path with no separator leaves
+            ' it empty, and the file is skipped.
+            If sFile.LastIndexOf(IO.Path.DirectorySeparatorChar) > -1 Then
+                sFileOnly = sFile.Substring(sFile.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
             End If
         Catch
         End Try
@@ -492,7 +498,7 @@ Public Class ClientDocumentMonitor
             ' The reindexer is expected in the same folder as this service's executable.
             Dim oURI As New System.Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
             sReindexor = oURI.LocalPath
-            Dim nSlash As Integer = sReindexor.LastIndexOf("\")
+            Dim nSlash As Integer = sReindexor.LastIndexOf(IO.Path.DirectorySeparatorChar)
             If nSlash >= 0 Then
                 sReindexor = sReindexor.Substring(0, nSlash + 1) & "GarneRio.exe"
             End If

@@ -1317,7 +1317,7 @@ Module MainModule
 			End If
 			Dim pth As New System.Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
 			sThisFullTarget = pth.LocalPath
-			nPos = sThisFullTarget.LastIndexOf("\")
+			nPos = sThisFullTarget.LastIndexOf(IO.Path.DirectorySeparatorChar)
 			If nPos >= 0 Then
 				sUninstallFullPath = sThisFullTarget.Substring(0, nPos + 1) + "Uninstall.bat"
 				sThisFullTarget = sThisFullTarget.Substring(0, nPos + 1) + "KHClientDocumentMonitor.exe"
