@@ -134,16 +134,23 @@ Public Class Harness
         oProcess.WaitForExit()
     End Sub
 
-    Public Function ServiceRunning() As Boolean
-        Return File.Exists(LockFile) AndAlso Directory.Exists("/proc/" & File.ReadAllText(LockFile).Trim())
+    ''' <summary>The service's process id from mono-service's lock file, "" when there is none.</summary>
+    Private Function ServicePid() As String
+        Try
+            Return File.ReadAllText(LockFile).Trim()
+        Catch ex As IOException
+            Return ""
+        End Try
     End Function
 
+    ''' <summary>Sends a signal to the service, a second after the previous one's handler wrote its entry.</summary>
     Public Sub Signal(ByVal sSignal As String)
-        Process.Start("kill", {"-" & sSignal, File.ReadAllText(LockFile).Trim()}).WaitForExit()
+        Threading.Thread.Sleep(1000)
+        Process.Start("kill", {"-" & sSignal, ServicePid()}).WaitForExit()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If ServiceRunning() Then Signal("KILL")
+        If ServicePid() <> "" Then Process.Start("kill", {"-KILL", ServicePid()}).WaitForExit()
         Exec("DROP DATABASE " & Database)
         Directory.Delete(Folder, True)
     End Sub

@@ -43,7 +43,7 @@ Public Class MonitorTests
             oWorld.StartService()
             Assert.True(oWorld.WaitForLog("Client Document Monitor Started"))
             Assert.Empty(QueuedFiles(oWorld))
-            Assert.True(oWorld.WaitForLog("GarneRio: Checking Diary Attachments", 60))
+            Assert.True(oWorld.WaitForLog("GarneRio: Updating Message Hashes - end"))
             Assert.Equal({"0042.txt", "42.docx", "Letter_17.pdf"}, QueuedFiles(oWorld))
         End Using
     End Sub
@@ -52,13 +52,10 @@ Public Class MonitorTests
         Using oWorld As New Harness
             oWorld.AddDiary(42, "42.txt", "alpha bravo")
             oWorld.StartService()
-            Dim dEnd As Date = Date.Now.AddSeconds(60)
-            Do Until oWorld.Rows("SELECT id FROM ky_ReindexQueue WHERE Status = 'INDEXED'").Rows.Count = 1 OrElse Date.Now > dEnd
-                Threading.Thread.Sleep(500)
-            Loop
+            Assert.True(oWorld.WaitForLog("GarneRio: Updating Message Hashes - end"))
             Assert.Equal({"42.txt"}, QueuedFiles(oWorld))
             Assert.Equal("INDEXED", oWorld.Rows("SELECT Status FROM ky_ReindexQueue").Rows(0)(0).ToString())
-            Assert.True(oWorld.WaitForLog("GarneRio: Indexing succeeded"))
+            Assert.Contains(oWorld.Log(), Function(s) s.StartsWith("GarneRio: Indexing succeeded"))
         End Using
     End Sub
 
