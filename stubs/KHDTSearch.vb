@@ -10,10 +10,8 @@ Imports Lucene.Net.Util
 Namespace Global.KHDTSearch
 
     Public Class cServer
-        Private msIndexPath As String
-
+        ''' <summary>Each call names the index folder it works on.</summary>
         Public Sub New(ByVal sIndexPath As String)
-            msIndexPath = sIndexPath
         End Sub
 
         ''' <summary>
@@ -21,14 +19,7 @@ Namespace Global.KHDTSearch
         ''' can't be opened.
         ''' </summary>
         Public Function CheckIndex(ByVal sIndexPath As String) As Boolean
-            Try
-                Using oWriter As IndexWriter = OpenWriter(sIndexPath)
-                    oWriter.Commit()
-                End Using
-                Return True
-            Catch
-                Return False
-            End Try
+            Return Write(sIndexPath, Nothing)
         End Function
 
         ''' <summary>
@@ -37,8 +28,8 @@ Namespace Global.KHDTSearch
         ''' read is indexed by its fields alone.
         ''' </summary>
         Public Function StoreDS(ByVal sIndexPath As String, ByVal oDS As clsDS) As Boolean
-            Try
-                Using oWriter As IndexWriter = OpenWriter(sIndexPath)
+            Return Write(sIndexPath,
+                Sub(oWriter)
                     For Each oElement As clsDSElement In oDS.Elements
                         Dim oDoc As New Document()
                         oDoc.Add(New StringField("DocName", oElement.DocName, Field.Store.YES))
@@ -60,35 +51,37 @@ Namespace Global.KHDTSearch
                         End Try
                         oWriter.UpdateDocument(New Term("DocName", oElement.DocName), oDoc)
                     Next
-                    oWriter.Commit()
-                End Using
-                Return True
-            Catch
-                Return False
-            End Try
+                End Sub)
         End Function
 
         ''' <summary>
         ''' Removes the documents whose DocName is a line of the file sListFile.
         ''' </summary>
         Public Function DeleteList(ByVal sIndexPath As String, ByVal sListFile As String) As Boolean
-            Try
-                Using oWriter As IndexWriter = OpenWriter(sIndexPath)
+            Return Write(sIndexPath,
+                Sub(oWriter)
                     For Each sDocName As String In IO.File.ReadAllLines(sListFile)
                         If sDocName <> "" Then oWriter.DeleteDocuments(New Term("DocName", sDocName))
                     Next
+                End Sub)
+        End Function
+
+        ''' <summary>
+        ''' Opens the index in sIndexPath (an empty one when there is none), lets oWork change it,
+        ''' then commits. False when any of it fails.
+        ''' </summary>
+        Private Function Write(ByVal sIndexPath As String, ByVal oWork As Action(Of IndexWriter)) As Boolean
+            Try
+                Dim oConfig As New IndexWriterConfig(LuceneVersion.LUCENE_48, New StandardAnalyzer(LuceneVersion.LUCENE_48))
+                oConfig.OpenMode = OpenMode.CREATE_OR_APPEND
+                Using oWriter As New IndexWriter(FSDirectory.Open(sIndexPath), oConfig)
+                    If oWork IsNot Nothing Then oWork(oWriter)
                     oWriter.Commit()
                 End Using
                 Return True
             Catch
                 Return False
             End Try
-        End Function
-
-        Private Function OpenWriter(ByVal sIndexPath As String) As IndexWriter
-            Dim oConfig As New IndexWriterConfig(LuceneVersion.LUCENE_48, New StandardAnalyzer(LuceneVersion.LUCENE_48))
-            oConfig.OpenMode = OpenMode.CREATE_OR_APPEND
-            Return New IndexWriter(FSDirectory.Open(sIndexPath), oConfig)
         End Function
     End Class
 

@@ -4,7 +4,6 @@
 Namespace Global.MsgReader
     Public Class MsgReader
         Private msCopy As String
-        Private mbNoLDAP As Boolean
 
         ''' <summary>The folder, relative to the temp path, for the files this reader writes.</summary>
         Public Property TempGuid As String
@@ -13,9 +12,8 @@ Namespace Global.MsgReader
         Public ReadOnly Property Body As String
         Public ReadOnly Property SentOn As Date?
 
-        ''' <summary>No directory look-ups of addresses are made when set; none are made here at all.</summary>
+        ''' <summary>Turns off directory look-ups of addresses; this reader makes none.</summary>
         Public Sub NoLDAP(ByVal bNoLDAP As Boolean)
-            mbNoLDAP = bNoLDAP
         End Sub
 
         ''' <summary>Reads the message; throws when sPath is not an Outlook message.</summary>
