@@ -226,9 +226,9 @@ Public Class ClientDocumentMonitor
         CanPauseAndContinue = True
         CanShutdown = True
 
-        AddHandler System.Windows.Forms.Application.ThreadException, AddressOf Application_ThreadException
+        AddHandler Application.ThreadException, AddressOf Application_ThreadException
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
-        System.Windows.Forms.Application.SetUnhandledExceptionMode(System.Windows.Forms.UnhandledExceptionMode.CatchException)
+        Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
     End Sub
 
     Private Sub FlagFile(ByVal sFile As String)
