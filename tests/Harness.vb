@@ -150,7 +150,8 @@ Public Class Harness
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If ServicePid() <> "" Then Process.Start("kill", {"-KILL", ServicePid()}).WaitForExit()
+        Dim sPid As String = ServicePid()
+        If sPid <> "" Then Process.Start("kill", {"-KILL", sPid}).WaitForExit()
         Exec("DROP DATABASE " & Database)
         Directory.Delete(Folder, True)
     End Sub
