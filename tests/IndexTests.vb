@@ -46,6 +46,13 @@ Public Class IndexTests
             Assert.Single(Find(oWorld, "DocName", sLetter))
             Assert.Single(oWorld.Log(), Function(s) s.StartsWith("GarneRio: Indexing succeeded"))
             Assert.Contains(oWorld.Log(), Function(s) s.StartsWith("GarneRio: Deletion succeeded") AndAlso s.EndsWith(sGone))
+
+            ' A failed detail lookup leaves the queued documents pending and in the index.
+            oWorld.Exec("DROP PROCEDURE ky_NETSPGetAllDocumentsIM")
+            oWorld.Exec("CALL ky_NETSPSetReindexingFlag(@p0, '1')", sLetter)
+            Assert.Equal(0, oWorld.RunGarneRio())
+            Assert.Equal("PENDING", oWorld.Rows("SELECT Status FROM ky_ReindexQueue WHERE id = 5").Rows(0)(0).ToString())
+            Assert.Single(Find(oWorld, "DocName", sLetter))
         End Using
     End Sub
 

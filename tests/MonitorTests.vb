@@ -34,17 +34,25 @@ Public Class MonitorTests
         Using oWorld As New Harness
             Dim nTrackReference As Integer = 100
             For Each sFile As String In {"42.docx", "Letter_17.pdf", "0042.txt", "~$42.docx", "43.doc.MIR", "Notes.docx", "44.exe", "45.docx",
-                                         "brief_a/46.docx", "KHWDPRV1/47.docx", "KHPRV1/48.docx", "AB" & Guid.NewGuid().ToString("N") & "/49.docx"}
+                                         "brief_a/46.docx", "KHWDPRV1/47.docx", "KHPRV1/48.docx", "AB" & Guid.NewGuid().ToString("N") & "/49.docx", "Client/Matter/50.docx"}
                 oWorld.AddDiary(nTrackReference, sFile, "words")
                 nTrackReference += 1
             Next
             File.SetLastWriteTime(Path.Combine(oWorld.Docs, "45.docx"), Date.Now.AddHours(-5))
+            Directory.SetLastWriteTime(Path.Combine(oWorld.Docs, "Client"), Date.Now.AddHours(-5))
 
             oWorld.StartService()
             Assert.True(oWorld.WaitForLog("Client Document Monitor Started"))
             Assert.Empty(QueuedFiles(oWorld))
             Assert.True(oWorld.WaitForLog("GarneRio: Updating Message Hashes - end"))
-            Assert.Equal({"0042.txt", "42.docx", "Letter_17.pdf"}, QueuedFiles(oWorld))
+            Assert.Equal({"0042.txt", "42.docx", "50.docx", "Letter_17.pdf"}, QueuedFiles(oWorld))
+            ' The skipped files left no connection open: only this query's and the service's idle one remain.
+            Dim sConnections As String = "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE DB = @p0"
+            Dim dEnd As Date = Date.Now.AddSeconds(10)
+            Do While CInt(oWorld.Rows(sConnections, oWorld.Database).Rows(0)(0)) > 2 AndAlso Date.Now < dEnd
+                Threading.Thread.Sleep(250)
+            Loop
+            Assert.Equal(2, CInt(oWorld.Rows(sConnections, oWorld.Database).Rows(0)(0)))
         End Using
     End Sub
 

@@ -80,13 +80,13 @@ Public Class ClientDocumentMonitor
     End Enum
 
     <StructLayout(LayoutKind.Sequential)> Public Structure ServiceStatus
-        Public dwServiceType As Long
+        Public dwServiceType As Integer
         Public dwCurrentState As ClientDocumentMonitor.ServiceState
-        Public dwControlsAccepted As Long
-        Public dwWin32ExitCode As Long
-        Public dwServiceSpecificExitCode As Long
-        Public dwCheckPoint As Long
-        Public dwWaitHint As Long
+        Public dwControlsAccepted As Integer
+        Public dwWin32ExitCode As Integer
+        Public dwServiceSpecificExitCode As Integer
+        Public dwCheckPoint As Integer
+        Public dwWaitHint As Integer
     End Structure
 
     <DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
@@ -234,14 +234,6 @@ Public Class ClientDocumentMonitor
     Private Sub FlagFile(ByVal sFile As String)
 
         Dim oDBA As KHData = Nothing
-        Try
-            oDBA = GetConnection()
-        Catch
-        End Try
-        If oDBA Is Nothing Then
-            Exit Sub
-        End If
-
         Dim dtDocs As DataTable
         Dim sErrText As String
         Dim sFileOnly As String = ""
@@ -315,6 +307,15 @@ Public Class ClientDocumentMonitor
         End If
 
         If String.IsNullOrEmpty(sOurTrackRef) Then
+            Exit Sub
+        End If
+
+        ' The connection is opened only for a file that is flagged.
+        Try
+            oDBA = GetConnection()
+        Catch
+        End Try
+        If oDBA Is Nothing Then
             Exit Sub
         End If
 
@@ -423,6 +424,7 @@ Public Class ClientDocumentMonitor
             CheckChanges()
         Catch ex As Exception
             'Whatever goes wrong here, restart the timer
+            WriteEventLogEntry("Error checking for changes" & vbCrLf & vbCrLf & ex.ToString & vbCrLf & ex.Message, EventLogEntryType.Error)
         End Try
         moTimer.Enabled = True
         If mbDebugMode Then
@@ -561,9 +563,9 @@ Public Class ClientDocumentMonitor
             End Try
         Next
 
-        ' Only subdirectories whose own write time falls inside the window are descended into. A
-        ' recent file below an older directory is not reached.
-        oSubDirs = From oSub In oD.GetDirectories Where DateDiff(DateInterval.Hour, oSub.LastWriteTime, mdNow) <= mnHoursToCheck Order By oSub.LastWriteTime Descending
+        ' Every subdirectory is descended into, whatever its own write time, since writing a file
+        ' two levels down leaves the directories above it unchanged.
+        oSubDirs = From oSub In oD.GetDirectories Order By oSub.LastWriteTime Descending
 
         For nEachDir = 0 To oSubDirs.Count - 1
             Dim oSub As DirectoryInfo = oSubDirs.ElementAt(nEachDir)
@@ -598,7 +600,11 @@ Public Class ClientDocumentMonitor
             If bIsOK Then
                 ' This keeps the scan from recursing into the directory it is already scanning.
                 If oD.FullName <> oSub.FullName Then
-                    CheckDirectory(oSub)
+                    Try
+                        CheckDirectory(oSub)
+                    Catch ex As Exception
+                        WriteEventLogEntry("Error checking folder: " & oSub.FullName & vbCrLf & vbCrLf & ex.ToString & vbCrLf & ex.Message, EventLogEntryType.Error)
+                    End Try
                 End If
 
             End If

@@ -39,8 +39,8 @@ Public Class DocumentListItem
     ''' <summary>
     ''' Sends only the TrackReference user fields, as
     ''' &lt;Docs&gt;&lt;TR&gt;n&lt;/TR&gt;...&lt;/Docs&gt;, to GetAllDocumentsIM. Items without a
-    ''' TrackReference are skipped. A failed query or an empty table yields an empty list, not
-    ''' Nothing.
+    ''' TrackReference are skipped. A failed query yields Nothing; an empty table yields an empty
+    ''' list.
     ''' </summary>
     Public Shared Function GetDocumentList(ByVal oKHD As EvlavelData.KHData, ByVal oResults As System.Xml.XmlDocument) As List(Of DocumentListItem)
         Dim oDocument As DocumentListItem
@@ -65,9 +65,9 @@ Public Class DocumentListItem
         Try
             oResDat = FillDataSetStayConnected(oKHD, "GetAllDocumentsIM", sSQLErrorMessage, "<IMDocs/>", oD.InnerXml).Tables(0)
         Catch
-            oResDat = Nothing
+            Return Nothing
         End Try
-        ' An empty table is treated the same as a failed query.
+        ' An empty table means none of the flagged documents is in the diary.
         If oResDat IsNot Nothing AndAlso oResDat.Rows.Count = 0 Then
             oResDat.Dispose()
             oResDat = Nothing
@@ -260,8 +260,12 @@ Public Class DocumentListItem
             oDocList = GetDocumentList(oKHD, oD)
         Catch
         End Try
-        ' If the lookup fails, the list stays empty and every flagged row is sent as DELETE.
-        If oDocList IsNot Nothing Then oDocumentsToProcess = oDocList
+        ' If the lookup fails, nothing is processed and the flagged rows stay queued for the next run.
+        If oDocList Is Nothing Then
+            oKHD.Dispose()
+            Return Nothing
+        End If
+        oDocumentsToProcess = oDocList
 
 
         ' This second document is the one returned. It is keyed by the flagged rows, not by the

@@ -45,6 +45,7 @@ Friend Class ResCode
 			' here.
 			Return ""
 		End Try
+		If thisString Is Nothing Then Return ""
 
 		Dim iLen As Integer = sValues.Length
 		Dim iIndex As Integer
@@ -105,6 +106,7 @@ Friend Class ResCode
 		Catch ex As Exception
 			Return ""
 		End Try
+		If thisString Is Nothing Then Return ""
 
 		Dim iLen As Integer = sValues.Length
 		Dim iIndex As Integer
@@ -147,8 +149,8 @@ Friend Class ResCode
 		Dim thisMan As System.Resources.ResourceManager
 		Try
 			' The culture name is part of the base name, so en-GB needs its own embedded resource
-			' named "<assembly>.en-GB". When that resource is absent, the GetString call below
-			' fails and the en-IE resource is read instead.
+			' named "<assembly>.en-GB". When that resource is absent, or lacks the identifier, the
+			' en-IE resource is read instead.
 			thisMan = New System.Resources.ResourceManager(sEntryAssemblyName & "." & System.Globalization.CultureInfo.CurrentCulture.Name, System.Reflection.Assembly.GetExecutingAssembly)
 		Catch ex As Exception
 			Try
@@ -161,6 +163,7 @@ Friend Class ResCode
 		Dim thisString As String
 		Try
 			thisString = thisMan.GetString(sIdentifier)
+			If thisString Is Nothing Then Throw New System.Resources.MissingManifestResourceException(sIdentifier)
 		Catch ex As Exception
 			Try
 				thisMan = New System.Resources.ResourceManager(sEntryAssemblyName & ".en-IE", System.Reflection.Assembly.GetExecutingAssembly)
@@ -174,6 +177,7 @@ Friend Class ResCode
 				Return ""
 			End Try
 		End Try
+		If thisString Is Nothing Then Return ""
 
 		Dim iLen As Integer = sValues.Length
 		Dim iIndex As Integer
