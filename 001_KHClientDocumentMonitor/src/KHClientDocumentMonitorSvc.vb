@@ -341,7 +341,7 @@ Friend Class ResCode
     ''' </summary>
     ''' <param name="sIdentifier">Identifer in resource file to return</param>
     ''' <param name="sValues">Custom fill in values</param>
-    ''' <returns>The SQL statement or null</returns>
+    ''' <returns>The SQL statement, or an empty string</returns>
     ''' <remarks>
     ''' Used to convert a none parameter sql statement stored in the
     ''' resource file to a SQL command for current culture, replace numbered parameter
@@ -378,6 +378,7 @@ Friend Class ResCode
         Catch ex As Exception
             Return ""
         End Try
+        If sReturn Is Nothing Then Return ""
         ' We are getting a sql command statement, replace %01 input parameter markers with values passed where available
         Dim nLoop As Integer
         Dim nLen As Integer
@@ -407,7 +408,7 @@ Friend Class ResCode
     ''' </summary>
     ''' <param name="sIdentifier">Identifer in resource file to return</param>
     ''' <param name="sValues">Custom fill in values</param>
-    ''' <returns>The error text or null</returns>
+    ''' <returns>The error text, or an empty string</returns>
     ''' <remarks>
     ''' Used to convert a parameter error message stored in the
     ''' resource file to a errot text for current culture, replace numbered parameter
@@ -438,6 +439,7 @@ Friend Class ResCode
         Catch ex As Exception
             Return ""
         End Try
+        If sReturn Is Nothing Then Return ""
         ' We are getting an error text, replace %01 input parameter markers with values passed where available
         Dim nLoop As Integer
         Dim nLen As Integer
@@ -463,7 +465,7 @@ Friend Class ResCode
     ''' </summary>
     ''' <param name="sIdentifier">Identifer in resource file to return</param>
     ''' <param name="sValues">Custom fill in values</param>
-    ''' <returns>The resource string or null</returns>
+    ''' <returns>The resource string, or an empty string</returns>
     ''' <remarks>
     ''' Used to convert a parameter string stored in the
     ''' resource file to a text for current culture, replace numbered parameter
@@ -497,8 +499,10 @@ Friend Class ResCode
         Dim sReturn As String
         Try
             ' Resource lookup failures usually surface from GetString rather than from the
-            ' ResourceManager constructor, so the en-IE fallback is repeated here.
+            ' ResourceManager constructor, so the en-IE fallback is repeated here, also for an
+            ' identifier that the culture's resources lack.
             sReturn = rm.GetString(sIdentifier)
+            If sReturn Is Nothing Then Throw New System.Resources.MissingManifestResourceException(sIdentifier)
         Catch ex As Exception
             Try
                 rm = New System.Resources.ResourceManager(asmExecuting & ".en-IE", System.Reflection.Assembly.GetExecutingAssembly) ' Default culture
@@ -511,6 +515,7 @@ Friend Class ResCode
                 Return "" ' Give up
             End Try
         End Try
+        If sReturn Is Nothing Then Return ""
         ' Replace %01 input parameter markers with values passed where available
         Dim nLoop As Integer
         Dim nLen As Integer

@@ -31,9 +31,10 @@ Module MainModule
 
 	Public Sub Main()
 
-		' The whole KHReindexer temp folder is cleared at the start of each run, so files left by
-		' an earlier run, including its timestamped working folder, are removed.
-		ClearTempSubfolder("KHReindexer")
+		' The whole KHReindexer temp folder is cleared at the start of a run when no other
+		' reindexer is running, so files left by an earlier run, including its timestamped working
+		' folder, are removed.
+		If Process.GetProcessesByName("GarneRio").Length <= 1 Then ClearTempSubfolder("KHReindexer")
 
 		Dim sTempPath As String = IO.Path.GetTempPath()
 		sTempPath &= "KHReindexer"
