@@ -107,8 +107,12 @@ Public Class Harness
     End Function
 
     Public Function WaitForLog(ByVal sText As String, Optional ByVal nSeconds As Integer = 60) As Boolean
+        Return WaitFor(Function() Log().Any(Function(s) s.Contains(sText)), nSeconds)
+    End Function
+
+    Public Shared Function WaitFor(ByVal fDone As Func(Of Boolean), ByVal nSeconds As Integer) As Boolean
         Dim dEnd As Date = Date.Now.AddSeconds(nSeconds)
-        Do Until Log().Any(Function(s) s.Contains(sText))
+        Do Until fDone()
             If Date.Now > dEnd Then Return False
             Threading.Thread.Sleep(250)
         Loop

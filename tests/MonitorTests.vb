@@ -47,12 +47,9 @@ Public Class MonitorTests
             Assert.True(oWorld.WaitForLog("GarneRio: Updating Message Hashes - end"))
             Assert.Equal({"0042.txt", "42.docx", "50.docx", "Letter_17.pdf"}, QueuedFiles(oWorld))
             ' The skipped files left no connection open: only this query's and the service's idle one remain.
-            Dim sConnections As String = "SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE DB = @p0"
-            Dim dEnd As Date = Date.Now.AddSeconds(10)
-            Do While CInt(oWorld.Rows(sConnections, oWorld.Database).Rows(0)(0)) > 2 AndAlso Date.Now < dEnd
-                Threading.Thread.Sleep(250)
-            Loop
-            Assert.Equal(2, CInt(oWorld.Rows(sConnections, oWorld.Database).Rows(0)(0)))
+            Dim fConnections As Func(Of Integer) = Function() CInt(oWorld.Rows("SELECT COUNT(*) FROM information_schema.PROCESSLIST WHERE DB = @p0", oWorld.Database).Rows(0)(0))
+            Harness.WaitFor(Function() fConnections() <= 2, 10)
+            Assert.Equal(2, fConnections())
         End Using
     End Sub
 
