@@ -417,7 +417,7 @@ Public Class ClientDocumentMonitor
         End If
 
         ' System.Timers.Timer raises Elapsed on a pool thread. Disabling it for the scan stops a
-        ' second scan from starting while one is still running. The empty Catch below makes sure
+        ' second scan from starting while one is still running. The Catch below makes sure
         ' the timer is always enabled again.
         moTimer.Enabled = False
         Try

@@ -50,7 +50,6 @@ Public Class DocumentListItem
         Dim oItems As System.Xml.XmlElement = oD.CreateElement("Docs")
         oD.AppendChild(oItems)
         For Each oItem As XmlElement In oResults.SelectNodes("dtSearchResults/Item")
-            oItems = Nothing
             ' oItems is reused here for each item's TrackReference node, so new TR nodes are
             ' appended by selecting the Docs root again.
             oItems = oItem.SelectSingleNode("UserFields/TrackReference")
@@ -187,8 +186,6 @@ Public Class DocumentListItem
         Dim oDocList As List(Of DocumentListItem)
 
 
-        Dim sType As String = ""
-        Dim sSQL As String = ""
         Dim oDT As System.Data.DataTable = Nothing
         Dim sSQLErrorMessage As String = ""
         Try
@@ -401,7 +398,7 @@ Public Class DocumentListItem
         ' but ".docx" gives "Unknown".
         If sFileType Is Nothing Then Return "Unknown"
 
-        Select Case sFileType.ToString.ToUpper()
+        Select Case sFileType.ToUpper()
             Case "BMP", "GIF", "G3N", "JPG", "JPEG", "JPE", "PNG", "TIF", "TIFF"
                 Return "Image"
             Case "MOV", "MP4", "MPG", "MPEG", "AVI", "WMV", "SWF"
@@ -429,7 +426,7 @@ Public Class DocumentListItem
     Private Sub SetDocumentName()
         ' Only MSG files from an e-mail source are named by subject, falling back to the document
         ' name when the subject is blank.
-        If Me.Source.ToString.ToLower.IndexOf("e-mail") > -1 And Me.DocumentType.ToUpper = "MSG" Then
+        If Me.Source.ToLower.IndexOf("e-mail") > -1 And Me.DocumentType.ToUpper = "MSG" Then
             If Me.RowSubject = "" Then
                 Me.DocumentName = Me.RowDocument
             Else

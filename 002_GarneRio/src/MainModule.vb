@@ -56,8 +56,6 @@ Module MainModule
 
 		IO.Directory.CreateDirectory(sMsgDir)
 
-		Dim mtPreviousRun As DateTime = Now
-
 		'-		Seeing as we want to run this application ALL THE TIME just now
 		'-		we will simply initiate and end automatically
 		'-		when there is nothing to do, quit this application
@@ -327,7 +325,7 @@ Module MainModule
 							Try
 								If moEngine.StoreDS(msEvlavelIndex, m_oDS) = False Then
 									WriteEventLogEntry("GarneRio: Indexing failed: " & vbNewLine & m_oDS.ElmCount().ToString() & " documents not indexed", EventLogEntryType.[Error])
-									'		Don't return False, or the files won't be aiven deleted next time
+									'		Don't return False, or the files won't be deleted next time
 								Else
 									WriteEventLogEntry("GarneRio: Indexing succeeded: " & vbNewLine & m_oDS.ElmCount().ToString() & " documents indexed", EventLogEntryType.Information)
 								End If
@@ -370,8 +368,6 @@ Module MainModule
 		'		Suitably End the Application
 		'-------------------------------------------------
 
-		Dim mtAppEnd As DateTime = Now
-
 		WriteEventLogEntry("GarneRio: Updating Message Hashes - start", EventLogEntryType.Information)
 		' Message hashing runs last, at the lowest thread priority. It runs even when indexing was
 		' skipped.
@@ -391,8 +387,6 @@ Module MainModule
 	Private Function EvlavelIndex() As String
 		Dim oKHD As KHData
 		Dim oData As DataTable
-		Dim sSQL As String
-		Dim sIndex As String
 
 		oKHD = GetConnection()
 
@@ -404,8 +398,6 @@ Module MainModule
 		'		Loaddocs
 		'-------------------------------------------------
 
-		sSQL = ""
-		sIndex = ""
 		oData = Nothing
 
 		Dim sCommand As String = ""
@@ -478,7 +470,6 @@ Module MainModule
 	Private Function RebuildRequested() As Boolean
 		Dim oKHD As KHData
 		Dim oData As DataTable
-		Dim sSQL As String
 
 		oKHD = GetConnection()
 
@@ -490,7 +481,6 @@ Module MainModule
 		'		Loaddocs
 		'-------------------------------------------------
 
-		sSQL = ""
 		oData = Nothing
 
 		Dim sCommand As String
@@ -693,7 +683,6 @@ Module MainModule
 
 		Dim oKHD As KHData
 		Dim oData As DataTable = Nothing
-		Dim sSQL As String = ""
 		Dim sCommand As String = ""
 
 		oKHD = GetConnection()
@@ -754,7 +743,6 @@ Module MainModule
 
 		Dim oKHD As KHData
 		Dim oData As DataTable = Nothing
-		Dim sSQL As String = ""
 		Dim sCommand As String = ""
 
 		oKHD = GetConnection()
@@ -816,7 +804,6 @@ Module MainModule
 
 		Dim oKHD As KHData
 		Dim oData As DataTable = Nothing
-		Dim sSQL As String = ""
 		Dim sCommand As String = ""
 
 		oKHD = GetConnection()
@@ -1281,7 +1268,6 @@ Module MainModule
 		Dim nPos As Integer
 		Dim oNETKey As Microsoft.Win32.RegistryKey = Nothing
 		Dim sInstallRootDir As String
-		Dim sInstallationBatchFile As String
 		Dim sThisFullTarget As String
 		Dim sUninstallFullPath As String
 
@@ -1292,7 +1278,6 @@ Module MainModule
 			oNETKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\.NetFramework", Microsoft.Win32.RegistryKeyPermissionCheck.ReadSubTree)
 		Catch ex As Exception
 		End Try
-		If oNETKey Is Nothing Then Return
 		If oNETKey Is Nothing Then Return
 		sInstallRootDir = ""
 		Try

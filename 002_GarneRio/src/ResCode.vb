@@ -49,7 +49,6 @@ Friend Class ResCode
 
 		Dim iLen As Integer = sValues.Length
 		Dim iIndex As Integer
-		Dim iIndexedNumber As Integer
 		Dim sValue As String
 		' Placeholders are replaced from the highest number down. Text inserted for a higher
 		' number is still scanned by the lower-numbered replacements that follow.
@@ -61,9 +60,8 @@ Friend Class ResCode
 			End If
 			' For example, O'Brien becomes O''Brien so it fits inside a quoted SQL literal.
 			sValue = sValue.Replace("'", "''") ' insert quotes necessary for strings being sql updated
-			iIndexedNumber = CInt(iIndex)
 			' Only two digits are kept, so index 3 gives "%03" and index 12 gives "%12".
-			Dim sIndex As String = Right("00" & iIndexedNumber.ToString, 2)
+			Dim sIndex As String = Right("00" & iIndex.ToString, 2)
 			thisString = thisString.Replace("%" & sIndex, sValue)
 		Next iIndex
 
@@ -110,7 +108,6 @@ Friend Class ResCode
 
 		Dim iLen As Integer = sValues.Length
 		Dim iIndex As Integer
-		Dim iIndexedNumber As Integer
 		Dim sValue As String
 		For iIndex = iLen To 1 Step -1
 			sValue = sValues(iIndex - 1)
@@ -118,8 +115,7 @@ Friend Class ResCode
 				sValue = ""
 			End If
 			sValue = sValue.Replace("'", "''") ' insert quotes necessary for strings being sql updated
-			iIndexedNumber = CInt(iIndex)
-			Dim sIndex As String = Right("00" & iIndexedNumber.ToString, 2)
+			Dim sIndex As String = Right("00" & iIndex.ToString, 2)
 			thisString = thisString.Replace("%" & sIndex, sValue)
 		Next iIndex
 
@@ -181,7 +177,6 @@ Friend Class ResCode
 
 		Dim iLen As Integer = sValues.Length
 		Dim iIndex As Integer
-		Dim iIndexedNumber As Integer
 		Dim sValue As String
 		For iIndex = iLen To 1 Step -1
 			' Unlike the SQL and error lookups, values are inserted here with quotes left as they
@@ -190,8 +185,7 @@ Friend Class ResCode
 			If String.IsNullOrEmpty(sValue) Then
 				sValue = ""
 			End If
-			iIndexedNumber = CInt(iIndex)
-			Dim sIndex As String = Right("00" & iIndexedNumber.ToString, 2)
+			Dim sIndex As String = Right("00" & iIndex.ToString, 2)
 			thisString = thisString.Replace("%" & sIndex, sValue)
 		Next iIndex
 
